@@ -17,9 +17,11 @@ export CUSTOMER_DISPLAY_TEST_PTY="$work"
 
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
+set +e
 LD_PRELOAD="$work/ptyioctl.so" xvfb-run -a -s "-screen 0 1024x768x24 -screen 1 800x600x24 +xinerama" \
   mono "$runner" tests/bin/Release/net48/ElveTraCustomerDisplay.Tests.dll -noshadow | tee "$work/results.txt"
 status=${PIPESTATUS[0]}
+set -e
 # The closing line in the plain form: N passed, N failed.
 sed -nE 's/.*Total: ([0-9]+), Errors: ([0-9]+), Failed: ([0-9]+), Skipped: ([0-9]+).*/\1 \2 \3 \4/p' "$work/results.txt" |
   awk '{print $1-$2-$3-$4 " passed, " $2+$3 " failed"}'
