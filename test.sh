@@ -15,6 +15,14 @@ gcc -shared -fPIC -o "$work/ptyioctl.so" stubs/ptyioctl.c -ldl
 socat pty,raw,echo=0,link="$work/pole-display" pty,raw,echo=0,link="$work/pole-peer" &
 export CUSTOMER_DISPLAY_TEST_PTY="$work"
 
+# PDF printer: start CUPS unless it runs (no systemd here) and add a cups-pdf queue. cups-pdf
+# writes each job to PDF in the home that passwd gives the job's user, root included.
+lpstat -r | grep -q 'is running' || cupsd
+for _ in $(seq 50); do lpstat -r | grep -q 'is running' && break; sleep 0.2; done
+export CUSTOMER_DISPLAY_TEST_PRINTER=CustomerDisplayPdf
+lpadmin -p "$CUSTOMER_DISPLAY_TEST_PRINTER" -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_noopt.ppd
+export CUSTOMER_DISPLAY_TEST_PDF="$(getent passwd "$(id -un)" | cut -d: -f6)/PDF"
+
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe"
 export MONO_IOMAP=all
 LD_PRELOAD="$work/ptyioctl.so" xvfb-run -a -s "-screen 0 1024x768x24 -screen 1 800x600x24 +xinerama" \

@@ -232,6 +232,8 @@ Public NotInheritable Class CustomerDisplayFactory
         Select Case settings.GetDisplayType()
             Case CustomerDisplayType.SerialPole, CustomerDisplayType.EscPos, CustomerDisplayType.NetworkTcp
                 Return New PoleDisplay(settings)
+            Case CustomerDisplayType.GenericPrinter
+                Return New PrinterDisplay(settings)
             Case Else
                 Return New NoCustomerDisplay(settings)
         End Select
