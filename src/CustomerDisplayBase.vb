@@ -236,6 +236,8 @@ Public NotInheritable Class CustomerDisplayFactory
                 Return New SecondScreenDisplay(settings)
             Case CustomerDisplayType.OposLineDisplay
                 Return New OposLineDisplay(settings)
+            Case CustomerDisplayType.GenericPrinter
+                Return New PrinterDisplay(settings)
             Case Else
                 Return New NoCustomerDisplay(settings)
         End Select
