@@ -4,8 +4,10 @@ Imports System.Windows.Forms
 
 ''' <summary>
 ''' CustomerDisplayType.SecondScreen: a borderless window that fills the customer monitor that
-''' Settings.ScreenIndex names and shows each frame's lines in large type. The window runs its own
-''' UI thread, so frames from any thread, such as the manager's worker, are marshalled onto it.
+''' Settings.ScreenIndex names and shows each frame's lines in large type, centred. The base has
+''' put the lines in right-to-left order already, so the window sets no RightToLeft of its own.
+''' The window runs its own UI thread, so frames from any thread, such as the manager's worker,
+''' are marshalled onto it.
 ''' </summary>
 Public Class SecondScreenDisplay
     Inherits CustomerDisplayBase
@@ -66,8 +68,7 @@ Public Class SecondScreenDisplay
             .Bounds = bounds,
             .WindowState = FormWindowState.Maximized,
             .ShowInTaskbar = False,
-            .BackColor = Color.Black,
-            .RightToLeft = If(IsRightToLeft, RightToLeft.Yes, RightToLeft.No)
+            .BackColor = Color.Black
         }
         _label = New Label() With {
             .Dock = DockStyle.Fill,
