@@ -12,6 +12,7 @@ trap 'kill $(jobs -p) 2>/dev/null || true; rm -rf "$work"' EXIT
 # Serial pole display: the display opens pole-display, the tests read pole-peer.
 gcc -shared -fPIC -o "$work/ptyioctl.so" stubs/ptyioctl.c -ldl
 socat pty,raw,echo=0,link="$work/pole-display" pty,raw,echo=0,link="$work/pole-peer" &
+for _ in $(seq 50); do [ -e "$work/pole-peer" ] && break; sleep 0.1; done
 export CUSTOMER_DISPLAY_TEST_PTY="$work"
 
 # PDF printer: start CUPS unless it runs (no systemd here) and add a cups-pdf queue. cups-pdf
