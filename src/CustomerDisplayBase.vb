@@ -36,7 +36,6 @@ End Interface
 Public MustInherit Class CustomerDisplayBase
     Implements ICustomerDisplay, ICustomerDisplaySaleFrames, IDisposable
 
-    Private ReadOnly _culture As CultureInfo
     Private _state As DisplayConnectionState = DisplayConnectionState.Disconnected
 
     Public Event DisplayError As EventHandler(Of DisplayErrorEventArgs) Implements ICustomerDisplay.DisplayError
@@ -44,7 +43,7 @@ Public MustInherit Class CustomerDisplayBase
 
     Protected Sub New(settings As CustomerDisplaySettings)
         Me.Settings = settings
-        _culture = If(settings.FindCulture(), CultureInfo.InvariantCulture)
+        Culture = If(settings.FindCulture(), CultureInfo.InvariantCulture)
     End Sub
 
     Protected ReadOnly Property Settings As CustomerDisplaySettings
@@ -53,10 +52,6 @@ Public MustInherit Class CustomerDisplayBase
     ''' The culture of the settings, or the invariant one where this machine doesn't know it.
     ''' </summary>
     Protected ReadOnly Property Culture As CultureInfo
-        Get
-            Return _culture
-        End Get
-    End Property
 
     Protected ReadOnly Property IsRightToLeft As Boolean
         Get
@@ -123,7 +118,7 @@ Public MustInherit Class CustomerDisplayBase
     End Sub
 
     Public Sub ShowItem(itemName As String, quantity As Decimal, unitPrice As Decimal, lineTotal As Decimal) Implements ICustomerDisplay.ShowItem
-        Send(itemName, Justify(quantity.ToString("0.###", _culture) & " x " & FormatAmount(unitPrice), FormatAmount(lineTotal)))
+        Send(itemName, Justify(quantity.ToString("0.###", Culture) & " x " & FormatAmount(unitPrice), FormatAmount(lineTotal)))
     End Sub
 
     Public Sub ShowSaleItem(itemName As String, quantity As Decimal, unitPrice As Decimal, lineTotal As Decimal, billTotal As Decimal) Implements ICustomerDisplaySaleFrames.ShowSaleItem
@@ -163,7 +158,7 @@ Public MustInherit Class CustomerDisplayBase
     End Sub
 
     Protected Function FormatAmount(amount As Decimal) As String
-        Dim number = amount.ToString("N" & Settings.DecimalPlaces.ToString(CultureInfo.InvariantCulture), _culture)
+        Dim number = amount.ToString("N" & Settings.DecimalPlaces.ToString(CultureInfo.InvariantCulture), Culture)
         Return If(String.IsNullOrWhiteSpace(Settings.CurrencySymbol), number, Settings.CurrencySymbol & " " & number)
     End Function
 
