@@ -21,7 +21,10 @@ Module Program
             Return 0
         End If
 
-        Using session As New CustomerDisplaySaleSession(CustomerDisplaySettingsStore.Load(args(0)))
+        Dim settings = CustomerDisplaySettingsStore.Load(args(0))
+        ' Disposing the session drops a command still queued, so this one-off sale sends directly.
+        settings.UseAsyncQueue = False
+        Using session As New CustomerDisplaySaleSession(settings)
             AddHandler session.TotalsChanged, Sub(sender, e) Console.WriteLine(String.Format(CultureInfo.InvariantCulture,
                 "Subtotal {0}  discount {1}  tax {2}  total {3}  paid {4}  change {5}",
                 e.Totals.Subtotal, e.Totals.DiscountAmount, e.Totals.TaxAmount, e.Totals.TotalAmount, e.Totals.PaidAmount, e.Totals.ChangeAmount))

@@ -99,7 +99,7 @@ Public MustInherit Class CustomerDisplayBase
             Return True
         Catch ex As Exception
             Release()
-            Fail("Customer display connection failed: " & ex.Message, ex)
+            Fail("Customer display connection failed.", ex)
             Return False
         End Try
     End Function
@@ -189,7 +189,7 @@ Public MustInherit Class CustomerDisplayBase
         Try
             WriteLines(If(lines, New String() {}).Select(AddressOf Fit).ToArray())
         Catch ex As Exception
-            Fail("Customer display write failed: " & ex.Message, ex)
+            Fail("Customer display write failed.", ex)
         End Try
     End Sub
 

@@ -1,8 +1,8 @@
 ''' <summary>
 ''' A line display through its OPOS control (ProgID OPOS.LineDisplay), late bound, so neither an
 ''' interop assembly nor a registered control is needed to build. Connecting opens, claims and
-''' enables the device; each frame clears it and writes its lines from row 0, column 0. Any
-''' result code but success throws with the step and the code.
+''' enables the device; each frame clears it and writes its first two lines from row 0, column 0,
+''' as a pole display does. Any result code but success throws with the step and the code.
 ''' </summary>
 Public Class OposLineDisplay
     Inherits CustomerDisplayBase
@@ -41,7 +41,7 @@ Public Class OposLineDisplay
 
     Protected Overrides Sub WriteLines(lines As String())
         Check("ClearText", _device.ClearText())
-        For row = 0 To lines.Length - 1
+        For row = 0 To Math.Min(lines.Length, 2) - 1
             Check("DisplayTextAt", _device.DisplayTextAt(row, 0, lines(row), NormalAttribute))
         Next
     End Sub

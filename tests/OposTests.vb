@@ -3,7 +3,7 @@
 ''' standard output.
 ''' </summary>
 Public Class OposTests
-    Private Shared Function ShowHelloWorld(charactersPerLine As Integer, errors As List(Of DisplayErrorEventArgs)) As String
+    Private Shared Function ShowOnDevice(charactersPerLine As Integer, errors As List(Of DisplayErrorEventArgs), show As Action(Of CustomerDisplayManager)) As String
         Dim settings = CustomerDisplaySettings.CreateDefault(CustomerDisplayType.OposLineDisplay)
         settings.OposDeviceName = "LineDisplay"
         settings.CharactersPerLine = charactersPerLine
@@ -15,7 +15,7 @@ Public Class OposTests
             Using manager As New CustomerDisplayManager(settings)
                 AddHandler manager.ErrorOccurred, Sub(sender, e) errors.Add(e)
                 Assert.True(manager.Start())
-                manager.ShowMessage("HELLO", "WORLD")
+                show(manager)
             End Using
         Finally
             Console.SetOut(original)
@@ -27,15 +27,23 @@ Public Class OposTests
     Public Sub MessageEndsOnTheDeviceScreen()
         Dim errors As New List(Of DisplayErrorEventArgs)
         Dim picture = String.Join(Environment.NewLine, "|HELLO               |", "|WORLD               |", "+--------------------+", "")
-        Assert.EndsWith(picture, ShowHelloWorld(20, errors))
+        Assert.EndsWith(picture, ShowOnDevice(20, errors, Sub(manager) manager.ShowMessage("HELLO", "WORLD")))
         Assert.Empty(errors)
     End Sub
 
     <Fact>
     Public Sub LinesWiderThanTheDeviceAreRefused()
         Dim errors As New List(Of DisplayErrorEventArgs)
-        Dim screen = ShowHelloWorld(24, errors)
+        Dim screen = ShowOnDevice(24, errors, Sub(manager) manager.ShowMessage("HELLO", "WORLD"))
         Assert.DoesNotContain("HELLO", screen)
-        Assert.Contains(errors, Function(e) e.Message.Contains("DisplayTextAt failed with result code 106"))
+        Assert.Contains(errors, Function(e) e.Exception.Message.Contains("DisplayTextAt failed with result code 106"))
+    End Sub
+
+    <Fact>
+    Public Sub LinesPastTheSecondAreDroppedAsOnAPole()
+        Dim errors As New List(Of DisplayErrorEventArgs)
+        Dim picture = String.Join(Environment.NewLine, "|A                   |", "|B                   |", "+--------------------+", "")
+        Assert.EndsWith(picture, ShowOnDevice(20, errors, Sub(manager) manager.ShowLines({"A", "B", "C"})))
+        Assert.Empty(errors)
     End Sub
 End Class

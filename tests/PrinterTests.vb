@@ -34,7 +34,7 @@ Public Class PrinterTests
             Dim errors As New List(Of DisplayErrorEventArgs)
             AddHandler manager.ErrorOccurred, Sub(sender, e) errors.Add(e)
             Assert.False(manager.Start())
-            Assert.Contains(errors, Function(e) e.Message.Contains("'NoSuchPrinter'"))
+            Assert.Contains(errors, Function(e) e.Exception.Message.Contains("'NoSuchPrinter'"))
         End Using
     End Sub
 

@@ -38,7 +38,7 @@ Public Class SecondScreenTests
             Assert.False(manager.Start())
             Assert.Equal(DisplayConnectionState.ErrorState, manager.Display.ConnectionState)
         End Using
-        Assert.Contains("Screen 5 does not exist", errors.Single().Message)
+        Assert.Contains("Screen 5 does not exist", errors.Single().Exception.Message)
         Assert.Empty(Application.OpenForms)
     End Sub
 End Class

@@ -29,4 +29,23 @@ Public Class SettingsDialogTests
             Directory.Delete(folder, True)
         End Try
     End Sub
+
+    <Fact>
+    Public Sub FailedCheckLogsTheReasonOnce()
+        Dim file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".json")
+        Try
+            Using form As New FrmCustomerDisplaySettings(file)
+                form.Show()
+                Dim find = Function(name As String) form.Controls.Find(name, True).Single()
+                CType(find("cboDisplayType"), ComboBox).SelectedIndex = CustomerDisplayType.GenericPrinter
+                find("PrinterName").Text = "NoSuchPrinter"
+                CType(find("btnTestConnection"), Button).PerformClick()
+                Dim log = find("txtLog").Text
+                Assert.Contains("ERROR: Customer display connection failed. The printer 'NoSuchPrinter' is not installed." & Environment.NewLine, log)
+                Assert.Contains("Connection test failed.", log)
+            End Using
+        Finally
+            System.IO.File.Delete(file)
+        End Try
+    End Sub
 End Class
