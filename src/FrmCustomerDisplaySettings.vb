@@ -392,9 +392,10 @@ Public Class FrmCustomerDisplaySettings
 
         Try
             CustomerDisplaySettingsStore.Save(_settingsPath, snapshot)
-            ' The saved, defaulted snapshot becomes the working copy, so the editor state matches
-            ' the file.
+            ' The saved, defaulted snapshot becomes the working copy, and the editor is bound to
+            ' it, so the editor state matches the file and later edits reach the next save.
             _workingSettings = snapshot.Clone()
+            _editor.LoadFrom(_workingSettings, _workingSettings.GetDisplayType())
             SetDirty(False)
             UpdateConfigurationCaption()
             AppendLog("Saved configuration: " & _settingsPath)
@@ -549,7 +550,7 @@ Public Class FrmCustomerDisplaySettings
             ' it. The first candidate's message and button state are filled in by hand.
             If candidateList.Items.Count > 0 Then
                 Dim firstItem = CType(candidateList.Items(0), CustomerDisplayDetectionResult)
-                messageLabel.Text = firstItem.Message
+                messageLabel.Text = firstItem.Message & If(String.IsNullOrWhiteSpace(firstItem.ErrorMessage), "", Environment.NewLine & firstItem.ErrorMessage)
                 buttons.Enabled = firstItem.IsAvailable
             End If
 

@@ -21,6 +21,10 @@ Public Class SettingsDialogTests
                 Assert.Equal(CustomerDisplayType.NetworkTcp, saved.GetDisplayType())
                 Assert.Equal("127.0.0.1", saved.TcpHost)
                 Assert.Equal(listener.Port, saved.TcpPort)
+                ' Edits after a save reach the next save.
+                find("IdleLine1").Text = "HELLO"
+                CType(find("btnApply"), Button).PerformClick()
+                Assert.Equal("HELLO", CustomerDisplaySettingsStore.Load(file).Labels.IdleLine1)
 
                 CType(find("btnSendTemplate"), Button).PerformClick()
                 Assert.Equal(Frame("TEST ITEM     $ 2.50", "TOTAL         $ 2.50"), listener.WaitFor("TOTAL"))
