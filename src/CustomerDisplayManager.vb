@@ -86,7 +86,7 @@ Public Class CustomerDisplayManager
         Return EnsureConnected(forceConnect:=True)
     End Function
 
-    Public Sub [StopDisplay]()
+    Public Sub StopDisplay()
         StopWorker()
         If _display IsNot Nothing Then
             _display.Disconnect()
