@@ -537,33 +537,33 @@ Public Class FrmCustomerDisplaySettings
             Next
             If candidateList.Items.Count > 0 Then candidateList.SelectedIndex = 0
 
-            Dim buttons As New Button() With {.Text = "Use selected", .DialogResult = DialogResult.OK, .AutoSize = True, .Enabled = False}
+            Dim useSelectedButton As New Button() With {.Text = "Use selected", .DialogResult = DialogResult.OK, .AutoSize = True, .Enabled = False}
             Dim messageLabel As New Label() With {.AutoSize = True, .MaximumSize = New Size(700, 0), .Margin = New Padding(0, 10, 0, 10)}
             AddHandler candidateList.SelectedIndexChanged, Sub()
                                                                Dim selected = TryCast(candidateList.SelectedItem, CustomerDisplayDetectionResult)
                                                                messageLabel.Text = If(selected Is Nothing, "", selected.Message & If(String.IsNullOrWhiteSpace(selected.ErrorMessage), "", Environment.NewLine & selected.ErrorMessage))
                                                                ' Only a candidate marked available can be accepted;
                                                                ' otherwise "Use selected" stays disabled.
-                                                               buttons.Enabled = selected IsNot Nothing AndAlso selected.IsAvailable
+                                                               useSelectedButton.Enabled = selected IsNot Nothing AndAlso selected.IsAvailable
                                                            End Sub
             ' SelectedIndex was set before the handler was attached, so that change did not run
             ' it. The first candidate's message and button state are filled in by hand.
             If candidateList.Items.Count > 0 Then
                 Dim firstItem = CType(candidateList.Items(0), CustomerDisplayDetectionResult)
                 messageLabel.Text = firstItem.Message & If(String.IsNullOrWhiteSpace(firstItem.ErrorMessage), "", Environment.NewLine & firstItem.ErrorMessage)
-                buttons.Enabled = firstItem.IsAvailable
+                useSelectedButton.Enabled = firstItem.IsAvailable
             End If
 
             Dim buttonPanel As New FlowLayoutPanel() With {.AutoSize = True, .FlowDirection = FlowDirection.RightToLeft, .Dock = DockStyle.Fill}
             Dim cancel As New Button() With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .AutoSize = True}
-            buttonPanel.Controls.Add(buttons)
+            buttonPanel.Controls.Add(useSelectedButton)
             buttonPanel.Controls.Add(cancel)
             table.Controls.Add(heading, 0, 0)
             table.Controls.Add(candidateList, 0, 1)
             table.Controls.Add(messageLabel, 0, 2)
             table.Controls.Add(buttonPanel, 0, 3)
             chooserForm.Controls.Add(table)
-            chooserForm.AcceptButton = buttons
+            chooserForm.AcceptButton = useSelectedButton
             chooserForm.CancelButton = cancel
 
             ' Cancel, closing the chooser, or an empty list all return Nothing.
